@@ -424,9 +424,10 @@ Module Module1
 
             mCARGA.Length = 0
             mUDR.Length = 0
+        End If
 
-            If mINICIALIZA > "" Then
-            End If
+        If mINICIALIZA > "" Then
+            guarda_log(mDIRECTORIO_TRABAJO & mFECHA_INICIAL.ToString("yyyyMMdd") & ".log", mINICIALIZA)
         End If
 
     End Sub

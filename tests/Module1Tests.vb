@@ -110,4 +110,14 @@ Public Class Module1Tests
         Assert.Empty(Directory.GetFileSystemEntries(mACTUAL))
         Assert.Empty(Directory.GetFileSystemEntries(mTRABAJO))
     End Sub
+
+    <Fact>
+    Public Sub Logs_a_day_that_cannot_be_loaded()
+        File.WriteAllText(mENTRADA & "20260305.xml", "<Llamadas><CDR>")
+
+        Assert.Equal(0, Ejecuta(mENTRADA, mTRABAJO, "05/03/2026"))
+
+        Assert.Empty(Directory.GetFileSystemEntries(mACTUAL))
+        Assert.Contains("ERROR al cargar el archivo: " & mENTRADA & "20260305.xml", File.ReadAllText(mTRABAJO & "20260305.log"))
+    End Sub
 End Class
