@@ -352,6 +352,7 @@ Module Module1
                 mUDR.Append(mLINEA & vbCrLf)
 
                 If Llamadas.Tables("B6") Is Nothing Then Continue For
+                If Llamadas.Tables("B6").Columns("P7") Is Nothing Then Continue For
                 If Llamadas.Tables("B6").Rows.Count = 0 Then Continue For
                 vB6.Table = Llamadas.Tables("B6")
                 vB6.RowFilter = "P7 = '" & Llamadas.Tables("CDR").Rows(i).Item("B14").ToString.Replace("'", "''") & "'"

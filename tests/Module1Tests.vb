@@ -96,6 +96,17 @@ Public Class Module1Tests
             "2,4,6,0,b,a,c,d,0,e,f,g,14,2",
             "3,1,1,0,b,a,c,d,7,e,f,g,11",
             "3,2,2,0,b,a,c,d,8,e,f,g,12"), Salida("20260305d.csv"))
+
+        ' A B6 table without a P7 column matches no call, so no type-4 line is written.
+        File.WriteAllText(mENTRADA & "20260306.xml", "<Llamadas>" & Llamada("5551234", "13:05:30", "13:07:00", "Local", "77",
+            Parte("B3", "1", "7", "11") & Parte("B4", "2", "8", "12") & Parte("B5", "5", "77", "13") & "<B6><P1>6</P1></B6>") & "</Llamadas>")
+
+        Assert.Equal(0, Ejecuta(mENTRADA, mTRABAJO, "06/03/2026"))
+
+        Assert.Equal(Lineas(
+            "1,1,1,0,b,a,c,d,7,e,f,g,11",
+            "1,2,2,0,b,a,c,d,8,e,f,g,12",
+            "1,3,5,0,b,a,c,d,77,e,f,g,13"), Salida("20260306d.csv"))
     End Sub
 
     <Fact>
