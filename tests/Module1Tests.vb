@@ -123,12 +123,21 @@ Public Class Module1Tests
     End Sub
 
     <Fact>
-    Public Sub Logs_a_day_that_cannot_be_loaded()
+    Public Sub Logs_a_day_that_cannot_be_loaded_or_written()
         File.WriteAllText(mENTRADA & "20260305.xml", "<Llamadas><CDR>")
 
         Assert.Equal(0, Ejecuta(mENTRADA, mTRABAJO, "05/03/2026"))
 
         Assert.Empty(Directory.GetFileSystemEntries(mACTUAL))
         Assert.Contains("ERROR al cargar el archivo: " & mENTRADA & "20260305.xml", File.ReadAllText(mTRABAJO & "20260305.log"))
+
+        ' A folder standing where the party file goes makes its write fail; the calls file is still written.
+        File.WriteAllText(mENTRADA & "20260306.xml", mDIA)
+        Directory.CreateDirectory(mACTUAL & "c:\docs\temp\20260306d.csv")
+
+        Assert.Equal(0, Ejecuta(mENTRADA, mTRABAJO, "06/03/2026"))
+
+        Assert.True(File.Exists(mACTUAL & "c:\docs\temp\20260306.csv"))
+        Assert.Contains("Se presentó el siguiente error al escribir el archivo: ", File.ReadAllText(mTRABAJO & "20260306.log"))
     End Sub
 End Class
