@@ -89,7 +89,7 @@ Module Module1
             cont = cont + 1
         Next
 
-        If cont < 1 Then
+        If cont < 3 Then
             Return "Envío de parámetros erroneo. Favor de verificar ..."
         End If
 
