@@ -71,7 +71,7 @@ Module Module1
     ''' Today.
     ''' </summary>
     Private Function Fecha_del_archivo(ByVal mARCH As String, ByRef mERROR As String) As Date
-        Dim mCADENA As String = CStr(mARCH.Substring(mARCH.LastIndexOf("\") + 1, 8))
+        Dim mCADENA As String = mARCH.Substring(mARCH.LastIndexOf("\") + 1, 8)
 
         Try
             Return Convert.ToDateTime(mCADENA.Substring(6, 2) & "/" & mCADENA.Substring(4, 2) & "/" & mCADENA.Substring(0, 4))
@@ -81,7 +81,7 @@ Module Module1
         End Try
     End Function
     Private Function Inicializa(ByRef mDIR_A As String, ByRef mDIR_T As String, ByRef mFEC_I As Date) As String
-        Dim mPARAMETROS(5) As String, cont As String, dato As String
+        Dim mPARAMETROS(5) As String, cont As Integer, dato As String
         cont = 0
 
         For Each dato In My.Application.CommandLineArgs
@@ -125,7 +125,7 @@ Module Module1
 
         ' The short date string is split on "/" and reversed, so the result is yyyyMMdd only when
         ' the current culture shows dates as day/month/year with "/" separators.
-        mFECHA_ARCHIVO = CStr(mFECHA_ARCHIVO.Split("/")(2)) & CStr(mFECHA_ARCHIVO.Split("/")(1)) & CStr(mFECHA_ARCHIVO.Split("/")(0)) & ".xml"
+        mFECHA_ARCHIVO = mFECHA_ARCHIVO.Split("/")(2) & mFECHA_ARCHIVO.Split("/")(1) & mFECHA_ARCHIVO.Split("/")(0) & ".xml"
 
         mFECHA = mFECHA_INICIAL
 
