@@ -137,7 +137,7 @@ Module Module1
         If Not File.Exists(mARCHIVO_COMPLETO) Then Exit Sub
 
         If Not Carga_archivo_XML(mARCHIVO_COMPLETO, mFECHA, mINICIALIZA) Then
-            mINICIALIZA = mINICIALIZA & "Error al cargar el archivo: " & mARCHIVO_COMPLETO & Chr(13).ToString
+            mINICIALIZA = mINICIALIZA & "Error al cargar el archivo: " & mARCHIVO_COMPLETO & vbCr
         Else
             For i = 0 To Llamadas.Tables("CDR").Rows.Count - 1
                 ' The output ID is CDR_id plus one, so CDR_id 0 is written as 1. The same ID
