@@ -103,7 +103,7 @@ Module Module1
     End Function
 
     Private Sub Proceso()
-        Dim mINICIALIZA As String = "", mARCHIVO As String = "", mDIRECTORIO_TRABAJO As String = "", mFECHA_INICIAL As Date = Today
+        Dim mINICIALIZA As String = "", mDIRECTORIO_ARCHIVOS As String = "", mDIRECTORIO_TRABAJO As String = "", mFECHA_INICIAL As Date = Today
         Dim mLINEA As String, mCARGA As StringBuilder, mUDR As StringBuilder, mREGISTRO As StringBuilder, mARCHIVO_COMPLETO As String, mFECHA As Date, i As Integer
         Dim mFECHA_ARCHIVO As String, mID As Integer
 
@@ -111,7 +111,7 @@ Module Module1
         mCARGA = New StringBuilder
         mREGISTRO = New StringBuilder
 
-        mINICIALIZA &= Inicializa(mARCHIVO, mDIRECTORIO_TRABAJO, mFECHA_INICIAL)
+        mINICIALIZA &= Inicializa(mDIRECTORIO_ARCHIVOS, mDIRECTORIO_TRABAJO, mFECHA_INICIAL)
 
         If mINICIALIZA > "" Then
             Exit Sub
@@ -131,7 +131,7 @@ Module Module1
 
         ' The first argument is joined directly to the file name, so it must end with a path
         ' separator.
-        mARCHIVO_COMPLETO = mARCHIVO & mFECHA_ARCHIVO
+        mARCHIVO_COMPLETO = mDIRECTORIO_ARCHIVOS & mFECHA_ARCHIVO
 
         ' When the day's file is missing, the run ends without writing either CSV.
         If Not File.Exists(mARCHIVO_COMPLETO) Then Exit Sub
